@@ -188,6 +188,7 @@ Imports System.Text.RegularExpressions
             .CultureCode = Parent.LanguageCode
             .TenantCode = Parent.TenantCode
             .SystemUser = Parent.SystemUser.User
+            .ConnectionString = _ConnectionString
             ' A string compared as greater than "" is any non-empty string, so this is True
             ' once at least one row mask has been added.
             .RowMaskingApplied = RowMaskString > ""
