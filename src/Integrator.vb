@@ -74,13 +74,16 @@ Public Class Integrator
     ''' </summary>
     Public Sub SyncUsers(Users() As String, Passwords() As String, DefaultPassword As String, TenantCode As String)
         Dim data As New Global.ALDATA.CData(Launcher.RepositoryConnectionString)
-        For i As Integer = 0 To Users.Length - 1
-            If data.ExecuteScalar("SELECT COUNT(*) FROM users WHERE tenant_code = @p0 AND user_name = @p1", TenantCode & "", Users(i)) = 0 Then
-                Dim password As String = If(Passwords IsNot Nothing AndAlso i < Passwords.Length, Passwords(i), DefaultPassword)
-                data.ExecuteScalar("INSERT INTO users (tenant_code, user_name, password) VALUES (@p0, @p1, @p2)", TenantCode & "", Users(i), password & "")
-            End If
-        Next
-        data.DisConnect()
+        Try
+            For i As Integer = 0 To Users.Length - 1
+                If data.ExecuteScalar("SELECT COUNT(*) FROM users WHERE tenant_code = @p0 AND user_name = @p1", TenantCode & "", Users(i)) = 0 Then
+                    Dim password As String = If(Passwords IsNot Nothing AndAlso i < Passwords.Length, Passwords(i), DefaultPassword)
+                    data.ExecuteScalar("INSERT INTO users (tenant_code, user_name, password) VALUES (@p0, @p1, @p2)", TenantCode & "", Users(i), password & "")
+                End If
+            Next
+        Finally
+            data.DisConnect()
+        End Try
     End Sub
 
 End Class

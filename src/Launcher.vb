@@ -532,13 +532,16 @@ Imports System.Text.RegularExpressions
 
     ''' <summary>
     ''' The requested app code applies to this one launch only; the field is set back to
-    ''' "BICORE" after the inner call returns.
+    ''' "BICORE" after the inner call returns or throws.
     ''' </summary>
     Public Function LaunchSecurityManager(BypassSecurityAdmiPassword As Boolean, AllowAddUsers As Boolean, AllowChangePasswords As Boolean, AppCode As String) As Integer Implements ILauncher.LaunchSecurityManager
         Dim returnValue As Integer = 0
         Me.AppCode = AppCode
-        returnValue = LaunchSecurityManager(BypassSecurityAdmiPassword, AllowAddUsers, AllowChangePasswords)
-        Me.AppCode = "BICORE"
+        Try
+            returnValue = LaunchSecurityManager(BypassSecurityAdmiPassword, AllowAddUsers, AllowChangePasswords)
+        Finally
+            Me.AppCode = "BICORE"
+        End Try
         Return returnValue
     End Function
 
@@ -710,13 +713,15 @@ Imports System.Text.RegularExpressions
     End Function
 
     ''' <summary>
-    ''' Builds the unattended request command without starting it and returns the last recorded
-    ''' command encrypted with Blowfish. There is no licence check here. If the debug input box
-    ''' is cleared, the previously recorded command is what gets encrypted.
+    ''' Builds the unattended request command without starting it and returns it encrypted
+    ''' with Blowfish. There is no licence check here. If the debug input box is cleared, no
+    ''' command is recorded and the result is empty.
     ''' </summary>
     Public Function GetCommandEncrypted_LaunchReportRequestUnattended(RequestID As Long) As String Implements Evdavia.NET.Integration.Interfaces.ILauncher.GetCommandEncrypted_LaunchReportRequestUnattended
         Assertions.RequestAssertions(_ConnectionString, RequestID)
+        mstrLastLaunchCommand = ""
         ShellBIModule("-RQU" & RequestID.ToString, False, True, False, True)
+        If mstrLastLaunchCommand = "" Then Return ""
         Dim RC As New clsBlowfish
         Return RC.EncryptString(mstrLastLaunchCommand, COMMAND_ENCRYPT_KEY, False, 10)
 
@@ -773,8 +778,11 @@ Imports System.Text.RegularExpressions
             Dim result As String = ""
             If File.Exists(Parent.Specifics.Repository.Path & "\evdavia.svd") Then
                 aldata = New CData(_ConnectionString)
-                result = aldata.ExecuteScalar("SELECT format FROM connection_type WHERE id = " & CInt(Parent.DatabaseConnectionDetails.ConnectionType).ToString)
-                aldata.DisConnect()
+                Try
+                    result = aldata.ExecuteScalar("SELECT format FROM connection_type WHERE id = " & CInt(Parent.DatabaseConnectionDetails.ConnectionType).ToString)
+                Finally
+                    aldata.DisConnect()
+                End Try
                 aldata = Nothing
                 If result > "" Then
                     result = result.Replace("%SERVER%", Parent.DatabaseConnectionDetails.Server)
@@ -848,14 +856,17 @@ Imports System.Text.RegularExpressions
             Dim res As Object = Nothing
             Dim result As Boolean
             aldata = New CData(_ConnectionString)
-            res = aldata.ExecuteScalar("SELECT MAX(ABS(security_on)) FROM master;")
+            Try
+                res = aldata.ExecuteScalar("SELECT MAX(ABS(security_on)) FROM master;")
+            Finally
+                aldata.DisConnect()
+            End Try
             If res Is Nothing Then
                 result = False
             Else
                 result = res > 0
             End If
 
-            aldata.DisConnect()
             aldata = Nothing
             Return result
         End Get
@@ -864,12 +875,15 @@ Imports System.Text.RegularExpressions
 
     ''' <summary>
     ''' The whole script runs through ExecTransaction on its own connection, which is
-    ''' disconnected afterwards.
+    ''' disconnected afterwards, even when the script fails.
     ''' </summary>
     Private Function ExecuteScriptAgainstIntegratedDB(SQL As String, ConnectionString As String) As Boolean
         Dim Data As New CData(ConnectionString)
-        Data.ExecTransaction(SQL)
-        Data.DisConnect()
+        Try
+            Data.ExecTransaction(SQL)
+        Finally
+            Data.DisConnect()
+        End Try
         Data = Nothing
 
     End Function

@@ -44,19 +44,22 @@ Namespace Global.Evdavia.NET.WinUI
             Dim reports As New List(Of KeyValuePair(Of Long, String))
             Dim data As New Global.ALDATA.CData(ConnectionString)
             data.Connection.Open()
-            Using command As Common.DbCommand = data.Connection.CreateCommand()
-                command.CommandText = "SELECT id, name FROM reports WHERE tenant_code = @p0 ORDER BY id"
-                Dim parameter As Common.DbParameter = command.CreateParameter()
-                parameter.ParameterName = "@p0"
-                parameter.Value = TenantCode & ""
-                command.Parameters.Add(parameter)
-                Using reader As Common.DbDataReader = command.ExecuteReader()
-                    While reader.Read()
-                        reports.Add(New KeyValuePair(Of Long, String)(reader.GetInt64(0), reader.GetString(1)))
-                    End While
+            Try
+                Using command As Common.DbCommand = data.Connection.CreateCommand()
+                    command.CommandText = "SELECT id, name FROM reports WHERE tenant_code = @p0 ORDER BY id"
+                    Dim parameter As Common.DbParameter = command.CreateParameter()
+                    parameter.ParameterName = "@p0"
+                    parameter.Value = TenantCode & ""
+                    command.Parameters.Add(parameter)
+                    Using reader As Common.DbDataReader = command.ExecuteReader()
+                        While reader.Read()
+                            reports.Add(New KeyValuePair(Of Long, String)(reader.GetInt64(0), reader.GetString(1)))
+                        End While
+                    End Using
                 End Using
-            End Using
-            data.DisConnect()
+            Finally
+                data.DisConnect()
+            End Try
             Return reports
         End Function
 
