@@ -13,7 +13,7 @@ Module Engine
         ' Mono takes the application folder from the launch path as given, which may join with "\".
         AddHandler AppDomain.CurrentDomain.AssemblyResolve,
             Function(sender, e) Reflection.Assembly.LoadFrom(Path.Combine(coreFolder, New Reflection.AssemblyName(e.Name).Name & ".dll"))
-        File.AppendAllText(Path.Combine(coreFolder, "launch.log"), name & " " & String.Join(" ", args) & Environment.NewLine)
+        AppendToLog(Path.Combine(coreFolder, "launch.log"), name & " " & String.Join(" ", args))
 
         If name = "plelevate.exe" Then
             Dim rest As IEnumerable(Of String) = args.Skip(1).Select(Function(a) If(a.Contains(" "), """" & a & """", a))
@@ -23,6 +23,23 @@ Module Engine
         End If
         Return 0
     End Function
+
+    ''' <summary>Tools started together write one at a time: each holds launch.log.lock while it appends.</summary>
+    Private Sub AppendToLog(logPath As String, line As String)
+        Do
+            Try
+                File.Open(logPath & ".lock", FileMode.CreateNew).Dispose()
+                Exit Do
+            Catch ex As IOException
+                Threading.Thread.Sleep(10)
+            End Try
+        Loop
+        Try
+            File.AppendAllText(logPath, line & Environment.NewLine)
+        Finally
+            File.Delete(logPath & ".lock")
+        End Try
+    End Sub
 
     <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
     Private Sub CreateRepository(coreFolder As String)
