@@ -414,7 +414,6 @@ Imports System.Text.RegularExpressions
 
             If Not DontLaunchJustGetCommand Then
                 Dim objProcess As Process
-                Dim oProcess As ProcessStartInfo
                 ' The elevated route may return Nothing, in which case the id stays 0 and
                 ' there is nothing to wait for.
                 If ElevateProcessToAdmin Then
@@ -435,7 +434,6 @@ Imports System.Text.RegularExpressions
                 End If
 
                 objProcess = Nothing
-                oProcess = Nothing
 
             End If
             ' On the elevated route this is the id of plelevate.exe, since that is the process
@@ -779,7 +777,7 @@ Imports System.Text.RegularExpressions
             If File.Exists(Parent.Specifics.Repository.Path & "\evdavia.svd") Then
                 aldata = New CData(_ConnectionString)
                 Try
-                    result = aldata.ExecuteScalar("SELECT format FROM connection_type WHERE id = " & CInt(Parent.DatabaseConnectionDetails.ConnectionType).ToString)
+                    result = aldata.ExecuteScalar("SELECT format FROM connection_type WHERE id = " & Parent.DatabaseConnectionDetails.ConnectionType.ToString)
                 Finally
                     aldata.DisConnect()
                 End Try
@@ -826,8 +824,7 @@ Imports System.Text.RegularExpressions
     ''' </summary>
     Public Function ValidateConnectDetails(Server As String, Catalog As String, User As String, Password As String) As ContinuationAction Implements Evdavia.NET.Integration.Interfaces.ILauncher.ValidateConnectDetails
         EnsureMetaDataExists()
-        Dim ca = Parent.Specifics.AppEvents.ValidateConnectDetails(Server, Catalog, User, Password)
-        Return ca
+        Return Parent.Specifics.AppEvents.ValidateConnectDetails(Server, Catalog, User, Password)
     End Function
 
 
