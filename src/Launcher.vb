@@ -635,12 +635,12 @@ Imports System.Text.RegularExpressions
             Dim strExecutable As String = GetEngineEXEPath() & "\TV\ALTenantViewer.exe"
 
             If File.Exists(strExecutable) Then
-                Dim Process As Diagnostics.Process
-                Process = Diagnostics.Process.Start(strExecutable, strArgs)
+                Dim objProcess As Process
+                objProcess = Process.Start(strExecutable, strArgs)
 
-                Dim retVal As Integer = Process.Id
+                Dim retVal As Integer = objProcess.Id
 
-                Process = Nothing
+                objProcess = Nothing
 
                 Return retVal
             Else
@@ -720,8 +720,8 @@ Imports System.Text.RegularExpressions
         mstrLastLaunchCommand = ""
         ShellBIModule("-RQU" & RequestID.ToString, False, True, False, True)
         If mstrLastLaunchCommand = "" Then Return ""
-        Dim RC As New clsBlowfish
-        Return RC.EncryptString(mstrLastLaunchCommand, COMMAND_ENCRYPT_KEY, False, 10)
+        Dim oBlowfish As New clsBlowfish
+        Return oBlowfish.EncryptString(mstrLastLaunchCommand, COMMAND_ENCRYPT_KEY, False, 10)
 
     End Function
 

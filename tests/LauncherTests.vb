@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Each test builds the example's Integrator, which points at the stand-ins in build/core and at
-''' the local PostgreSQL, calls one job and reads what arrived: the stand-ins' launch.log, the
+''' the local PostgreSQL, calls one member and reads what arrived: the stand-ins' launch.log, the
 ''' repository evdavia.svd, a PostgreSQL table or the return value.
 ''' </summary>
 <TestFixture>
